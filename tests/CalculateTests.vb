@@ -174,12 +174,12 @@ Public Class CalculateTests
     End Sub
 
     <Theory>
-    <InlineData("Kminus", NoCt, 30.0, True)>
-    <InlineData("Kplus", 31.0, 25.0, True)>
-    Public Sub ControlBranches(control As String, green As Double, yellow As Double, isError As Boolean)
+    <InlineData("Kminus", NoCt, 30.0)>
+    <InlineData("Kplus", 31.0, 25.0)>
+    Public Sub ControlBranches(control As String, green As Double, yellow As Double)
         SetMeasure(control, green, yellow)
 
-        Assert.Equal(isError, Gmi(Calculate().ReagentResults(control)(0)).IsError)
+        Assert.True(Gmi(Calculate().ReagentResults(control)(0)).IsError)
     End Sub
 
     <Fact>
