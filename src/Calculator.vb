@@ -46,7 +46,7 @@ Public Class Calculator
         End If
 
         Dim srcRunResults As New RunResultsData()
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
             ' The array is sized to the host list, so the index stays in step with the For Each
             ' order. A reagent with no entries keeps a Nothing array, and ExecuteCalculate skips
             ' it.
@@ -79,7 +79,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
             ReDim srcRunResults.Reagents.KstGM_1p1(context.SourceMeasuredValues.ReagentValues("KstGM_1p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.SourceMeasuredValues.ReagentValues("KstGM_1p1")
@@ -106,7 +106,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.SourceMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
             ReDim srcRunResults.Reagents.KstGM_5p1(context.SourceMeasuredValues.ReagentValues("KstGM_5p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.SourceMeasuredValues.ReagentValues("KstGM_5p1")
@@ -133,7 +133,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.SourceMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("OKO").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.SourceMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("OKO").Count > 0) Then
             ReDim srcRunResults.Reagents.OKO(context.SourceMeasuredValues.ReagentValues("OKO").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.SourceMeasuredValues.ReagentValues("OKO")
@@ -160,7 +160,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0) Then
             ReDim srcRunResults.Reagents.Kminus(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.SourceMeasuredValues.ReagentValues("Kminus")
@@ -187,7 +187,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0) Then
+        If context.SourceMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.SourceMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0) Then
             ReDim srcRunResults.Reagents.Kplus(context.SourceMeasuredValues.ReagentValues("Kplus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.SourceMeasuredValues.ReagentValues("Kplus")
@@ -249,7 +249,7 @@ Public Class Calculator
         Next
 
         Dim processedRunResults As New RunResultsData()
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
             ReDim processedRunResults.Reagents.KstGM_01p1(context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("KstGM_01p1")
@@ -276,7 +276,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
             ReDim processedRunResults.Reagents.KstGM_1p1(context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("KstGM_1p1")
@@ -303,7 +303,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
             ReDim processedRunResults.Reagents.KstGM_5p1(context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("KstGM_5p1")
@@ -330,7 +330,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.ProcessedMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("OKO").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.ProcessedMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("OKO").Count > 0) Then
             ReDim processedRunResults.Reagents.OKO(context.ProcessedMeasuredValues.ReagentValues("OKO").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("OKO")
@@ -357,7 +357,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0) Then
             ReDim processedRunResults.Reagents.Kminus(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("Kminus")
@@ -384,7 +384,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0) Then
+        If context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.ProcessedMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0) Then
             ReDim processedRunResults.Reagents.Kplus(context.ProcessedMeasuredValues.ReagentValues("Kplus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.ProcessedMeasuredValues.ReagentValues("Kplus")
@@ -442,7 +442,7 @@ Public Class Calculator
         Next
 
         Dim filteredRunResults As New RunResultsData()
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_01p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_01p1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("KstGM_01p1").Count > 0) Then
             ReDim filteredRunResults.Reagents.KstGM_01p1(context.FilteredMeasuredValues.ReagentValues("KstGM_01p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("KstGM_01p1")
@@ -469,7 +469,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_1p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_1p1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("KstGM_1p1").Count > 0) Then
             ReDim filteredRunResults.Reagents.KstGM_1p1(context.FilteredMeasuredValues.ReagentValues("KstGM_1p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("KstGM_1p1")
@@ -496,7 +496,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("KstGM_5p1") AndAlso (context.FilteredMeasuredValues.ReagentValues("KstGM_5p1") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("KstGM_5p1").Count > 0) Then
             ReDim filteredRunResults.Reagents.KstGM_5p1(context.FilteredMeasuredValues.ReagentValues("KstGM_5p1").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("KstGM_5p1")
@@ -523,7 +523,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.FilteredMeasuredValues.ReagentValues("OKO") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("OKO").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("OKO") AndAlso (context.FilteredMeasuredValues.ReagentValues("OKO") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("OKO").Count > 0) Then
             ReDim filteredRunResults.Reagents.OKO(context.FilteredMeasuredValues.ReagentValues("OKO").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("OKO")
@@ -550,7 +550,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kminus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0) Then
             ReDim filteredRunResults.Reagents.Kminus(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("Kminus")
@@ -577,7 +577,7 @@ Public Class Calculator
             Next
         End If
 
-        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kplus") IsNot Nothing And context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0) Then
+        If context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kplus") AndAlso (context.FilteredMeasuredValues.ReagentValues("Kplus") IsNot Nothing AndAlso context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0) Then
             ReDim filteredRunResults.Reagents.Kplus(context.FilteredMeasuredValues.ReagentValues("Kplus").Count - 1)
             Dim index As Integer = 0
             For Each measure As CalculationLib.MeasureContext In context.FilteredMeasuredValues.ReagentValues("Kplus")
@@ -926,8 +926,8 @@ Public Class Calculator
             ' before any sample is calculated.
             If lineReg.Slope = 0 Then
                 endResults.RunStatus = CalculationLib.E_RunStatus.Failure
-                endResults.RunComment2 = "Сбой калибраторов"
-                endResults.RunComment1 = "Calibrators failure"
+                endResults.RunComment1 = "Сбой калибраторов"
+                endResults.RunComment2 = "Calibrators failure"
                 isRegressionsRight = False
             ElseIf Math.Abs(lineReg.CorrelationCoefficient) < ConstValues.CorrelationCoeffMin Then
                 endResults.RunStatus = CalculationLib.E_RunStatus.Failure

@@ -84,6 +84,19 @@ Public Class CalculateTests
     End Sub
 
     <Fact>
+    Public Sub ReagentWithoutMeasureListIsSkipped()
+        For Each values In {context.SourceMeasuredValues, context.ProcessedMeasuredValues, context.FilteredMeasuredValues}
+            values.ReagentValues("Kminus") = Nothing
+        Next
+
+        Dim result = Calculate()
+
+        Assert.Equal(E_RunStatus.OK, result.RunStatus)
+        Assert.False(result.ReagentResults.ContainsKey("Kminus"))
+        Assert.False(Gmi(result.ReagentResults("Kplus")(0)).IsError)
+    End Sub
+
+    <Fact>
     Public Sub RunWithoutAnyCtFailsWithNoSourceData()
         For Each reagent In {"KstGM_01p1", "KstGM_1p1", "KstGM_5p1", "OKO", "Kplus"}
             SetMeasure(reagent, NoCt, NoCt)
