@@ -650,26 +650,26 @@ Public Class Calculator
             result.ReagentResults.Add("KstGM_01p1", reagent)
             If calcedValues.Reagents.KstGM_01p1 IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.KstGM_01p1
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     ' GMI is written only when set. CtVK and Ct35S are always written, even when
                     ' their value is PositiveInfinity.
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -680,24 +680,24 @@ Public Class Calculator
             result.ReagentResults.Add("KstGM_1p1", reagent)
             If calcedValues.Reagents.KstGM_1p1 IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.KstGM_1p1
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -708,24 +708,24 @@ Public Class Calculator
             result.ReagentResults.Add("KstGM_5p1", reagent)
             If calcedValues.Reagents.KstGM_5p1 IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.KstGM_5p1
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -736,24 +736,24 @@ Public Class Calculator
             result.ReagentResults.Add("OKO", reagent)
             If calcedValues.Reagents.OKO IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.OKO
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -764,24 +764,24 @@ Public Class Calculator
             result.ReagentResults.Add("Kminus", reagent)
             If calcedValues.Reagents.Kminus IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.Kminus
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -792,24 +792,24 @@ Public Class Calculator
             result.ReagentResults.Add("Kplus", reagent)
             If calcedValues.Reagents.Kplus IsNot Nothing Then
                 For Each endResult As EndResultData In calcedValues.Reagents.Kplus
-                    Dim xamCalc As New CalculationLib.EndResult()
-                    reagent.Add(xamCalc)
+                    Dim contextResult As New CalculationLib.EndResult()
+                    reagent.Add(contextResult)
                     If endResult.GMI IsNot Nothing Then
-                        If xamCalc.TestResults.ContainsKey("GMI") Then
-                            xamCalc.TestResults("GMI") = endResult.GMI
+                        If contextResult.TestResults.ContainsKey("GMI") Then
+                            contextResult.TestResults("GMI") = endResult.GMI
                         Else
-                            xamCalc.TestResults.Add("GMI", endResult.GMI)
+                            contextResult.TestResults.Add("GMI", endResult.GMI)
                         End If
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                        xamCalc.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
+                    If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                        contextResult.AdditionalResults("CtVK") = endResult.AdditionalResults.CtVK
                     Else
-                        xamCalc.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
+                        contextResult.AdditionalResults.Add("CtVK", endResult.AdditionalResults.CtVK)
                     End If
-                    If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                        xamCalc.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
+                    If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                        contextResult.AdditionalResults("Ct35S") = endResult.AdditionalResults.Ct35S
                     Else
-                        xamCalc.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
+                        contextResult.AdditionalResults.Add("Ct35S", endResult.AdditionalResults.Ct35S)
                     End If
                 Next
             End If
@@ -819,24 +819,24 @@ Public Class Calculator
         ' array adds no entries.
         If Not calcedValues.Samples Is Nothing Then
             For i = 0 To calcedValues.Samples.Length - 1
-                Dim xamCalc As New CalculationLib.EndResult()
-                result.SamplesResults.Add(xamCalc)
+                Dim contextResult As New CalculationLib.EndResult()
+                result.SamplesResults.Add(contextResult)
                 If calcedValues.Samples(i).GMI IsNot Nothing Then
-                    If xamCalc.TestResults.ContainsKey("GMI") Then
-                        xamCalc.TestResults("GMI") = calcedValues.Samples(i).GMI
+                    If contextResult.TestResults.ContainsKey("GMI") Then
+                        contextResult.TestResults("GMI") = calcedValues.Samples(i).GMI
                     Else
-                        xamCalc.TestResults.Add("GMI", calcedValues.Samples(i).GMI)
+                        contextResult.TestResults.Add("GMI", calcedValues.Samples(i).GMI)
                     End If
                 End If
-                If xamCalc.AdditionalResults.ContainsKey("CtVK") Then
-                    xamCalc.AdditionalResults("CtVK") = calcedValues.Samples(i).AdditionalResults.CtVK
+                If contextResult.AdditionalResults.ContainsKey("CtVK") Then
+                    contextResult.AdditionalResults("CtVK") = calcedValues.Samples(i).AdditionalResults.CtVK
                 Else
-                    xamCalc.AdditionalResults.Add("CtVK", calcedValues.Samples(i).AdditionalResults.CtVK)
+                    contextResult.AdditionalResults.Add("CtVK", calcedValues.Samples(i).AdditionalResults.CtVK)
                 End If
-                If xamCalc.AdditionalResults.ContainsKey("Ct35S") Then
-                    xamCalc.AdditionalResults("Ct35S") = calcedValues.Samples(i).AdditionalResults.Ct35S
+                If contextResult.AdditionalResults.ContainsKey("Ct35S") Then
+                    contextResult.AdditionalResults("Ct35S") = calcedValues.Samples(i).AdditionalResults.Ct35S
                 Else
-                    xamCalc.AdditionalResults.Add("Ct35S", calcedValues.Samples(i).AdditionalResults.Ct35S)
+                    contextResult.AdditionalResults.Add("Ct35S", calcedValues.Samples(i).AdditionalResults.Ct35S)
                 End If
             Next
         End If
