@@ -1086,9 +1086,8 @@ Public Class Calculator
         endResult.AdditionalResults.CtVK = measureData.FRT.Yellow.Ct
         If isRegressionsRight Then
             ' A Green Ct of 40 or more, including PositiveInfinity for no amplification, counts as
-            ' no target signal. This 40 is fixed here and does not come from ConstData. The 40D
-            ' literal is a Decimal and is widened to Double for the comparison.
-            If endResult.AdditionalResults.Ct35S >= 40D Then
+            ' no target signal. This 40 is fixed here and does not come from ConstData.
+            If endResult.AdditionalResults.Ct35S >= 40 Then
                 ' This branch uses a strict "greater than" while the reference check further down
                 ' uses ">=". So a Yellow Ct exactly equal to CtMax gives "GMO Ct NA" here, but
                 ' "Ref Ct NA" when Green Ct is below 40.
@@ -1257,7 +1256,7 @@ Public Class Calculator
     Public Class EndResultsData
         Public Samples() As Calculator.EndResultData
         Public Reagents As New Calculator.ReagentsEndResultsData()
-        Public RunStatus As New CalculationLib.E_RunStatus
+        Public RunStatus As CalculationLib.E_RunStatus
         Public RunComment1 As String
         Public RunComment2 As String
         Public Graphs As New Calculator.GraphsData()
